@@ -289,3 +289,199 @@ Public Class BuildingBlock
 
 
 End Class
+
+
+' ******************************************** BUILDING BLOCKS **************************************
+
+
+''' <summary>
+''' The building blocks keyed by ID. For Each gives them in the order they were added, or in the
+''' order of the last Randomize.
+''' </summary>
+Public Class BuildingBlocks
+    Implements System.Collections.IEnumerable
+
+    Private mColBBs As New Dictionary(Of Integer, BuildingBlock)
+
+    Public Function GetEnumerator() As System.Collections.IEnumerator _
+            Implements System.Collections.IEnumerable.GetEnumerator
+        Return mColBBs.Values.GetEnumerator()
+    End Function
+
+    ''' <summary>
+    ''' A new collection of the blocks whose Region is RegionName.
+    ''' </summary>
+    Default Public ReadOnly Property Item(ByVal RegionName As String) As BuildingBlocks
+        Get
+            Dim bbs As New BuildingBlocks
+            For Each bb As BuildingBlock In Me
+                If bb.Region = RegionName Then bbs.Add(bb)
+            Next
+            Return bbs
+        End Get
+    End Property
+
+    Public Sub Add(ByVal value As BuildingBlock)
+        ' A second block with the same ID makes Dictionary.Add throw.
+        mColBBs.Add(value.ID, value)
+    End Sub
+
+    Public Sub Remove(ByVal ID As Integer)
+        mColBBs.Remove(ID)
+    End Sub
+
+    Public Function Exists(ByVal ID As Integer) As Boolean
+        Return mColBBs.ContainsKey(ID)
+    End Function
+
+    Public ReadOnly Property Count() As Integer
+        Get
+            Return mColBBs.Count
+        End Get
+    End Property
+
+    Public Function GetBuildingBlockByID(ByVal ID As Integer) As BuildingBlock
+        Return mColBBs(ID)
+    End Function
+
+    Public Function GetKeys() As Integer()
+        ReDim GetKeys(mColBBs.Count - 1)
+        mColBBs.Keys.CopyTo(GetKeys, 0)
+    End Function
+
+    ''' <summary>
+    ''' A copy, for loops that change the collection.
+    ''' </summary>
+    Public Function All() As BuildingBlock()
+        ReDim All(mColBBs.Count - 1)
+        mColBBs.Values.CopyTo(All, 0)
+    End Function
+
+    Public ReadOnly Property First() As BuildingBlock
+        Get
+            For Each bb As BuildingBlock In Me
+                Return bb
+            Next
+            Return Nothing
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' As Tracts.Randomize: each block gets a distinct key from rand and the collection is rebuilt
+    ''' in key order, so one RandomSeed gives one order.
+    ''' </summary>
+    Public Sub Randomize()
+        Dim used As New SortedList(Of Integer, BuildingBlock)
+        Dim newKey As Integer
+        For Each bb As BuildingBlock In Me
+            Do
+                newKey = rand.Next()
+            Loop While used.ContainsKey(newKey)
+            used.Add(newKey, bb)
+        Next
+        mColBBs = New Dictionary(Of Integer, BuildingBlock)
+        For Each bb As BuildingBlock In used.Values
+            mColBBs.Add(bb.ID, bb)
+        Next
+    End Sub
+
+    Public ReadOnly Property TotalArea() As Double
+        Get
+            For Each bb As BuildingBlock In Me
+                TotalArea += bb.Area
+            Next
+        End Get
+    End Property
+
+    Public ReadOnly Property IACCategoryValTotal(ByVal index As Integer) As Integer
+        Get
+            For Each bb As BuildingBlock In Me
+                IACCategoryValTotal += bb.IACCategoryVal(index)
+            Next
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' True when every block of other is in this collection, matched by ID.
+    ''' </summary>
+    Public Function ContainsAll(ByVal other As BuildingBlocks) As Boolean
+        For Each bb As BuildingBlock In other
+            If Not Exists(bb.ID) Then Return False
+        Next
+        Return True
+    End Function
+
+    Public Sub RemoveExternalBlocks()
+        For Each bb As BuildingBlock In All()
+            If bb.IsExternal Then Remove(bb.ID)
+        Next
+    End Sub
+
+    Public Sub DeAllocateAll()
+        For Each bb As BuildingBlock In Me
+            bb.Tract = Nothing
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' True when a block on its own is over the maximum threshold of a variable.
+    ''' </summary>
+    Public ReadOnly Property UpperThresholdBreachesPresent() As Boolean
+        Get
+            For Each bb As BuildingBlock In Me
+                For iIndex As Integer = 0 To opt.TargVarCount - 1
+                    With opt.TargThreshVars(iIndex)
+                        If .MaxThreshSet AndAlso bb(iIndex) > .MaxThresh Then Return True
+                    End With
+                Next iIndex
+            Next
+            Return False
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' A new collection of the blocks that on their own are below the minimum threshold of a
+    ''' variable.
+    ''' </summary>
+    Public ReadOnly Property BreachingBBs() As BuildingBlocks
+        Get
+            Dim bbs As New BuildingBlocks
+            For Each bb As BuildingBlock In Me
+                For iIndex As Integer = 0 To opt.TargVarCount - 1
+                    With opt.TargThreshVars(iIndex)
+                        If .MinThreshSet AndAlso bb(iIndex) < .MinThresh Then
+                            bbs.Add(bb)
+                            Exit For
+                        End If
+                    End With
+                Next iIndex
+            Next
+            Return bbs
+        End Get
+    End Property
+
+    Public Sub CachePerimeters()
+        For Each bb As BuildingBlock In Me
+            bb.CachePerimeter()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Marks the neighbour boundaries that do not count for contiguity: with RespectRegions one
+    ''' between two regions; unless it is an island link, with IgnoreBishopsContig one of zero length
+    ''' and with MinBdyLenSet one shorter than MinBdyLenPerc percent of the smaller perimeter of its
+    ''' two blocks. Each rule gives both sides of a pair the same flag. Call after CachePerimeters.
+    ''' </summary>
+    Public Sub FlagInvalidBdys()
+        For Each bb As BuildingBlock In Me
+            For Each nb As BuildingBlockBoundary In bb.NeighbourBndys
+                With nb
+                    .InvalidBoundary = (opt.RespectRegions AndAlso bb.Region <> .BuildingBlock.Region) _
+                        OrElse (Not .IslandOverride AndAlso ((opt.IgnoreBishopsContig AndAlso .BoundaryLength = 0) _
+                        OrElse (opt.MinBdyLenSet AndAlso .BoundaryLength < opt.MinBdyLenPerc / 100 * Math.Min(bb.Perimeter, .BuildingBlock.Perimeter))))
+                End With
+            Next
+        Next
+    End Sub
+
+End Class

@@ -497,10 +497,11 @@ L0:
         BBs.FlagInvalidBdys()
 
         ' Blocks for which FilteredNeighbours(True) is empty are gathered into a temporary tract
-        ' only to list their IDs, then DeAllocateAll is called on them before the runs.
+        ' only to list their IDs, then DeAllocateAll is called on them before the runs. The
+        ' external block has no neighbours but can't join a tract, so it is passed over.
         Dim bbTract As New Tract
         For Each bb As BuildingBlock In BBs
-            If bb.FilteredNeighbours(True).Count = 0 Then
+            If Not bb.IsExternal AndAlso bb.FilteredNeighbours(True).Count = 0 Then
                 bbTract.AddBuildingBlock(bb)
             End If
         Next

@@ -8,6 +8,14 @@ Public Class Output
         DEBUG = 0I
         FILE = 1I
     End Enum
+    ''' <summary>
+    ''' The modes that Tracts.saveBBData sets: onlycomments writes as FILE does, and tableOfData,
+    ''' the starting mode, writes nothing, as DEBUG.
+    ''' </summary>
+    Public Enum SingleFileModes As Byte
+        tableOfData = OutputMode.DEBUG
+        onlycomments = OutputMode.FILE
+    End Enum
     Private mFileName As String
     Private mfileWriter As StreamWriter
     ''' <summary>
@@ -55,7 +63,7 @@ Public Class Output
             s &= "," & heading
         Next
         Dim s2 As String = ""
-        For Each val In colCSVValues
+        For Each val As Object In colCSVValues
             s2 &= "," & val
         Next
         ' Both lines begin with a comma, which leaves the first column empty.

@@ -46,8 +46,8 @@ Friend Class Scorer
         Dim VarIndex As Integer
         For tarindex As Integer = 0 To CurrentScore.TarScoreCount - 1
             VarIndex = CurrentScore.TarVarIndex(tarindex)
-            CurrentScore.TarScore(tarindex) -= Pow(DonorTract.Item(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
-            CurrentScore.TarScore(tarindex) -= Pow(RecipientTract.Item(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
+            CurrentScore.TarScore(tarindex) -= Pow(DonorTract.TargV(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
+            CurrentScore.TarScore(tarindex) -= Pow(RecipientTract.TargV(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
         Next tarindex
         If MainModule.opt.P2ASet Then
             ' Same perimeter squared over area term that GetCstP2A sums; a zero area makes it
@@ -66,8 +66,8 @@ Friend Class Scorer
         Dim VarIndex As Integer
         For tarindex As Integer = 0 To CurrentScore.TarScoreCount - 1
             VarIndex = CurrentScore.TarVarIndex(tarindex)
-            CurrentScore.TarScore(tarindex) += Pow(DonorTract.Item(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
-            CurrentScore.TarScore(tarindex) += Pow(RecipientTract.Item(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
+            CurrentScore.TarScore(tarindex) += Pow(DonorTract.TargV(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
+            CurrentScore.TarScore(tarindex) += Pow(RecipientTract.TargV(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
         Next tarindex
 
         If MainModule.opt.P2ASet Then
@@ -88,7 +88,7 @@ Friend Class Scorer
         Dim VarIndex As Integer
         For tarindex As Integer = 0 To CurrentScore.TarScoreCount - 1
             VarIndex = CurrentScore.TarVarIndex(tarindex)
-            CurrentScore.TarScore(tarindex) += Pow(RecipientTract.Item(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
+            CurrentScore.TarScore(tarindex) += Pow(RecipientTract.TargV(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
         Next tarindex
 
         If MainModule.opt.P2ASet Then
@@ -227,7 +227,7 @@ Friend Class Scorer
         'Read through the targeted block list and total up the squared differences
         For Each t As Tract In alltracts
             ' Values of 12 and 8 with a target of 10 give 4 + 4 = 8.
-            TotSqrDiff += Pow(t.Item(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
+            TotSqrDiff += Pow(t.TargV(VarIndex) - MainModule.opt.TargThreshVars(VarIndex).Target, 2)
         Next
 
         'This hack is to take care of the scenario when the entire zone is randomly assigned
