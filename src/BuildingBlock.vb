@@ -387,17 +387,21 @@ Public Class BuildingBlocks
 
     Public ReadOnly Property TotalArea() As Double
         Get
+            Dim total As Double
             For Each bb As BuildingBlock In Me
-                TotalArea += bb.Area
+                total += bb.Area
             Next
+            Return total
         End Get
     End Property
 
     Public ReadOnly Property IACCategoryValTotal(ByVal index As Integer) As Integer
         Get
+            Dim total As Integer
             For Each bb As BuildingBlock In Me
-                IACCategoryValTotal += bb.IACCategoryVal(index)
+                total += bb.IACCategoryVal(index)
             Next
+            Return total
         End Get
     End Property
 
