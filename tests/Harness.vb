@@ -32,6 +32,13 @@ Friend Module Harness
 
     Public ReadOnly RepoDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
 
+    ''' <summary>
+    ''' A population of 100 for every block.
+    ''' </summary>
+    Public Function Even(ByVal id As Integer) As Integer
+        Return 100
+    End Function
+
     Public Function NewDir() As String
         Dim dir As String = Path.Combine(Path.GetTempPath(), "azm-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)

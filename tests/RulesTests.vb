@@ -3,10 +3,6 @@
 ''' </summary>
 Public Class RulesTests
 
-    Private Shared Function Even(ByVal id As Integer) As Integer
-        Return 100
-    End Function
-
     ''' <summary>
     ''' A 2 by 2 grid whose boundary 1-2 is 10 long, a corner touch 1-4 of no length, and an island
     ''' block 5 linked to 4.

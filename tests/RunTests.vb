@@ -5,10 +5,6 @@ Imports System.Text.RegularExpressions
 ''' </summary>
 Public Class RunTests
 
-    Private Shared Function Even(ByVal id As Integer) As Integer
-        Return 100
-    End Function
-
     <Fact>
     Public Sub ZonesOneRegionOnlyOrKeepsTractsInsideRegions()
         Dim o As ProgramOptions = Options(PopVar(300, 0, 200, 500))
