@@ -815,15 +815,12 @@ L0:
 
                 Dim newScore As New Scores
                 newScore = Scorer.GetScores(tempBestTracts)
-                ' The first run that returns tracts seeds bestScore and RunBestTracts without the
-                ' WithinThreshold check, so later runs are measured against it.
+                ' The first run that returns tracts seeds bestScore, so that the swap loop has a
+                ' score to log against; RunBestTracts is only set by a run within threshold.
                 If bestScore Is Nothing Then
                     bestScore = New Scores
                     bestScore.CopyFrom(newScore)
                     bestScore.BestIteration = I
-                    ' RunBestTracts can be the same object that the swap loop below goes on
-                    ' changing.
-                    RunBestTracts = tempBestTracts
                 End If
 
                 If opt.TestSpreadsheetReqd Then AddToCSVRowColl("Iteration no", CStr(I))
@@ -936,7 +933,8 @@ L0:
 
                 If tempBestTracts.WithinThreshold Then
 
-                    If Scorer.CompareScores(bestScore, newScore, opt.NumberSwapIterations, True) = Scorer.CompareResult.BETTER Then
+                    ' The first run within threshold is kept whatever its score.
+                    If Scorer.CompareScores(bestScore, newScore, opt.NumberSwapIterations, True) = Scorer.CompareResult.BETTER OrElse RunBestTracts Is Nothing Then
                         If opt.TestSpreadsheetReqd Then AddToCSVRowColl("Optimisation", "Yes")
                         Trace.WriteLine("Improvement")
                         RunBestTracts = Nothing

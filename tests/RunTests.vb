@@ -115,6 +115,13 @@ Public Class RunTests
         Assert.Contains("Over threshold building block(s) found - no solution possible", File.ReadAllText(out & ".log"))
         Assert.False(File.Exists(out & ".csv"))
 
+        ' Swaps that ignore the thresholds join the two blocks, over the maximum, on every run.
+        Dim o As ProgramOptions = Options(PopVar(maxThresh:=150))
+        o.P2ASet = True : o.P2AWeight = 1 : o.AllowUnderThresholdSwaps = True
+        out = Run(o, New Grid(2, 1, AddressOf Even))
+        Assert.Contains("No tracts built on any run - no solution found", File.ReadAllText(out & ".log"))
+        Assert.False(File.Exists(out & ".csv"))
+
         g = New Grid(2, 2, AddressOf Even)
         g.Pat.Add("9,W,-5,0,0,0")
         out = Run(Options(), g)
