@@ -9,10 +9,13 @@ Module Utils
         Dim theString As String
 
         sr = My.Computer.FileSystem.OpenTextFileReader(strFileName)
-        theString = sr.ReadLine
-        theDelimChar = GetStringDelimiter(theString)
-
-        sr.Close()
+        Try
+            theString = sr.ReadLine
+            ' An empty file has no first line, and so no delimiter.
+            If theString IsNot Nothing Then theDelimChar = GetStringDelimiter(theString)
+        Finally
+            sr.Close()
+        End Try
         Return theDelimChar
     End Function
 
@@ -70,7 +73,7 @@ Module Utils
 
         Try
             TestVar = UBound(anArray)
-            Return True
+            Return TestVar >= 0
         Catch ex As Exception
             Return False
         End Try

@@ -358,69 +358,69 @@ L0:
         'scores back as we read things in and thus avoid 
         'another pass through the input data
         filedelimiter = GetFileDelimiter(opt.InputPATFile)
-        Dim PATFile As StreamReader = My.Computer.FileSystem.OpenTextFileReader(opt.InputPATFile)
-        Dim RowCount As Integer = 0
-        Trace.WriteLine("Reading PAT File")
-        Trace.Indent()
+        Using PATFile As StreamReader = My.Computer.FileSystem.OpenTextFileReader(opt.InputPATFile)
+            Dim RowCount As Integer = 0
+            Trace.WriteLine("Reading PAT File")
+            Trace.Indent()
 
-        While Not PATFile.EndOfStream
-            strLine = PATFile.ReadLine
-            RowCount += 1
-            ' With Header set, the first line is kept in HeaderLine and the next line is parsed in
-            ' its place.
-            If opt.Header And Not bHeader Then
-                HeaderLine = strLine
-                bHeader = True
+            While Not PATFile.EndOfStream
                 strLine = PATFile.ReadLine
                 RowCount += 1
-            End If
-
-            b = New BuildingBlock
-            StrSplit(strLine, strArr, filedelimiter)
-            numCols = UBound(strArr) + 1
-
-            ' Column indexes in the options are 1-based field numbers.
-            b.ID = CInt(strArr(opt.IDIndex - 1))
-
-            'this isn't compulsary
-            If opt.RegionIndex > 0 Then b.Region = strArr(opt.RegionIndex - 1)
-
-            'get the target variables - they are compulsary
-            For n As Integer = 0 To opt.TargVarCount - 1
-                b(n) = CDbl(strArr(aryTargVarIndexes(n) - 1))
-                ' Negative values are logged but still stored.
-                If b(n) < 0 Then Trace.WriteLine("Line " & RowCount & ": " & opt.TargThreshVars.Item(n).Name & " < 0 ")
-            Next
-
-            'get the area and external boundary - also compulsary
-            b.Area = CDbl(strArr(opt.AreaIndex - 1))
-
-            ' A negative area marks the single external block; a second one makes GetData return
-            ' Nothing.
-            If b.Area < 0 Then
-                If bReadExternal Then
-                    Trace.WriteLine("Line " & RowCount & ": area < 0 (second instance)")
-                    Return Nothing
+                ' With Header set, the first line is kept in HeaderLine and the next line is parsed in
+                ' its place.
+                If opt.Header And Not bHeader Then
+                    HeaderLine = strLine
+                    bHeader = True
+                    strLine = PATFile.ReadLine
+                    RowCount += 1
                 End If
-                b.IsExternal = True
-                bReadExternal = True
-            End If
 
-            'get the iac variables - they are optional
-            'this is a cat variables, so keep them as a string & use the stringdictionary object 
-            'to keep track of how many categories we have
-            If Not b.IsExternal And opt.IACStartIndex > 0 Then
-                Dim i As Integer = 0
-                For n As Integer = opt.IACStartIndex To opt.IACStartIndex + opt.GetIACvarTotalCount - 1
-                    b.IACCategoryVal(i) = CInt(strArr(n - 1))
-                    i += 1
+                b = New BuildingBlock
+                StrSplit(strLine, strArr, filedelimiter)
+                numCols = UBound(strArr) + 1
+
+                ' Column indexes in the options are 1-based field numbers.
+                b.ID = CInt(strArr(opt.IDIndex - 1))
+
+                'this isn't compulsary
+                If opt.RegionIndex > 0 Then b.Region = strArr(opt.RegionIndex - 1)
+
+                'get the target variables - they are compulsary
+                For n As Integer = 0 To opt.TargVarCount - 1
+                    b(n) = CDbl(strArr(aryTargVarIndexes(n) - 1))
+                    ' Negative values are logged but still stored.
+                    If b(n) < 0 Then Trace.WriteLine("Line " & RowCount & ": " & opt.TargThreshVars.Item(n).Name & " < 0 ")
                 Next
-            End If
 
-            BBs.Add(b)
+                'get the area and external boundary - also compulsary
+                b.Area = CDbl(strArr(opt.AreaIndex - 1))
 
-        End While
-        PATFile.Close()
+                ' A negative area marks the single external block; a second one makes GetData return
+                ' Nothing.
+                If b.Area < 0 Then
+                    If bReadExternal Then
+                        Trace.WriteLine("Line " & RowCount & ": area < 0 (second instance)")
+                        Return Nothing
+                    End If
+                    b.IsExternal = True
+                    bReadExternal = True
+                End If
+
+                'get the iac variables - they are optional
+                'this is a cat variables, so keep them as a string & use the stringdictionary object 
+                'to keep track of how many categories we have
+                If Not b.IsExternal And opt.IACStartIndex > 0 Then
+                    Dim i As Integer = 0
+                    For n As Integer = opt.IACStartIndex To opt.IACStartIndex + opt.GetIACvarTotalCount - 1
+                        b.IACCategoryVal(i) = CInt(strArr(n - 1))
+                        i += 1
+                    Next
+                End If
+
+                BBs.Add(b)
+
+            End While
+        End Using
         Trace.Unindent()
         Return BBs
 
@@ -437,60 +437,60 @@ L0:
         Dim strLine, strArr() As String
         intNconts = 0
         filedelimiter = GetFileDelimiter(opt.InputAATFile)
-        Dim AATfile As StreamReader = My.Computer.FileSystem.OpenTextFileReader(opt.InputAATFile)
+        Using AATfile As StreamReader = My.Computer.FileSystem.OpenTextFileReader(opt.InputAATFile)
 
-        ' now read the aat file
-        ' enter all the BBs one by one and cache all
+            ' now read the aat file
+            ' enter all the BBs one by one and cache all
 
-        Trace.WriteLine("Reading AAT File")
-        While Not AATfile.EndOfStream
-            intNconts += 1
-            strLine = AATfile.ReadLine
-            StrSplit(strLine, strArr, filedelimiter)
-            intIDs(0) = CInt(strArr(0))
-            intIDs(1) = CInt(strArr(1))
-            totalSharedBdy = CDbl(strArr(2))
+            Trace.WriteLine("Reading AAT File")
+            While Not AATfile.EndOfStream
+                intNconts += 1
+                strLine = AATfile.ReadLine
+                StrSplit(strLine, strArr, filedelimiter)
+                intIDs(0) = CInt(strArr(0))
+                intIDs(1) = CInt(strArr(1))
+                totalSharedBdy = CDbl(strArr(2))
 
-            Dim bbs1(1) As BuildingBlock
-            'get the 2 BBS whose IDS are in the intIDs array
-            If Not BBs.Exists(intIDs(0)) Then Throw New Exception("No matching Building Block loaded for Contiguity Left ID : " & intIDs(0))
-            bbs1(0) = BBs.GetBuildingBlockByID(intIDs(0))
-            If Not BBs.Exists(intIDs(1)) Then Throw New Exception("No matching Building Block loaded for Contiguity Right ID : " & intIDs(1))
-            bbs1(1) = BBs.GetBuildingBlockByID(intIDs(1))
-            'enter each connection 
-            For i As Integer = 0 To 1
-                ' Each line is applied in both directions, so one line gives each block its side
-                ' of the boundary.
-                Dim bb1, bb2 As Integer
-                bb1 = i
-                bb2 = Math.Abs(i - 1)
-                '0,1   1,0
+                Dim bbs1(1) As BuildingBlock
+                'get the 2 BBS whose IDS are in the intIDs array
+                If Not BBs.Exists(intIDs(0)) Then Throw New Exception("No matching Building Block loaded for Contiguity Left ID : " & intIDs(0))
+                bbs1(0) = BBs.GetBuildingBlockByID(intIDs(0))
+                If Not BBs.Exists(intIDs(1)) Then Throw New Exception("No matching Building Block loaded for Contiguity Right ID : " & intIDs(1))
+                bbs1(1) = BBs.GetBuildingBlockByID(intIDs(1))
+                'enter each connection 
+                For i As Integer = 0 To 1
+                    ' Each line is applied in both directions, so one line gives each block its side
+                    ' of the boundary.
+                    Dim bb1, bb2 As Integer
+                    bb1 = i
+                    bb2 = Math.Abs(i - 1)
+                    '0,1   1,0
 
-                If bbs1(bb2).IsExternal Then
-                    bbs1(bb1).AddToExternalBoundary(totalSharedBdy)
-                ElseIf bbs1(bb1).NeighbourExists(intIDs(bb2)) Then
-                    If bbs1(bb1).GetNeighbour(intIDs(bb2)).IslandOverride Then Throw New Exception("Multiple contiguity lines read for an 'island' situation")
-                    bbs1(bb1).GetNeighbour(intIDs(bb2)).AddToBoundary(totalSharedBdy)
-                Else
-                    Dim BdyBB As New BuildingBlockBoundary
-                    ' A negative length records an island link: a neighbour with zero boundary
-                    ' length and IslandOverride set.
-                    If totalSharedBdy < 0 Then
-                        BdyBB.BoundaryLength = 0
-                        BdyBB.IslandOverride = True
+                    If bbs1(bb2).IsExternal Then
+                        bbs1(bb1).AddToExternalBoundary(totalSharedBdy)
+                    ElseIf bbs1(bb1).NeighbourExists(intIDs(bb2)) Then
+                        If bbs1(bb1).GetNeighbour(intIDs(bb2)).IslandOverride Then Throw New Exception("Multiple contiguity lines read for an 'island' situation")
+                        bbs1(bb1).GetNeighbour(intIDs(bb2)).AddToBoundary(totalSharedBdy)
                     Else
-                        BdyBB.BoundaryLength = totalSharedBdy
+                        Dim BdyBB As New BuildingBlockBoundary
+                        ' A negative length records an island link: a neighbour with zero boundary
+                        ' length and IslandOverride set.
+                        If totalSharedBdy < 0 Then
+                            BdyBB.BoundaryLength = 0
+                            BdyBB.IslandOverride = True
+                        Else
+                            BdyBB.BoundaryLength = totalSharedBdy
+                        End If
+                        BdyBB.BuildingBlock = BBs.GetBuildingBlockByID(intIDs(bb2))
+                        bbs1(bb1).AddNeighbour(BdyBB)
                     End If
-                    BdyBB.BuildingBlock = BBs.GetBuildingBlockByID(intIDs(bb2))
-                    bbs1(bb1).AddNeighbour(BdyBB)
-                End If
-            Next
-            bbs1(0) = Nothing
-            bbs1(1) = Nothing
+                Next
+                bbs1(0) = Nothing
+                bbs1(1) = Nothing
 
-        End While
+            End While
 
-        AATfile.Close()
+        End Using
         ' cache all the building block neighbours
         BBs.CachePerimeters()
         ' cache and flag if there is more than 1 boundary from each BB to each direct neighbour
@@ -766,6 +766,7 @@ L0:
         'Can't run if it contains BBs that are already breaching the max
         If AllBBs.UpperThresholdBreachesPresent Then
             Trace.WriteLine("Over threshold building block(s) found - no solution possible")
+            ScoreOutput.closeFile()
             Return Nothing
         End If
 
@@ -791,6 +792,7 @@ L0:
         For I As Integer = 1 To opt.NumberRuns
             If Not opt.NoGUI AndAlso cancelCloseFlag.WaitOne(0, False) Then
                 Trace.WriteLine("Cancelling AZM run")
+                ScoreOutput.closeFile()
                 Return Nothing
             End If
             Trace.WriteLine("")

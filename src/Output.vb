@@ -39,7 +39,7 @@ Public Class Output
         ' non-ASCII characters as '?'.
         CheckFileOKandOpen = True
         Try
-            If mFileOpen Then mfileWriter.Close()
+            If mFileOpen Then mfileWriter.Close() : mFileOpen = False
             mFileName = value
             mfileWriter = My.Computer.FileSystem.OpenTextFileWriter(mFileName, AppendNotOverwrite, System.Text.Encoding.ASCII)
             mFileOpen = True
@@ -75,7 +75,8 @@ Public Class Output
             s &= "," & el.Heading
             s2 &= "," & el.value
         Next
-
+        mfileWriter.WriteLine(s)
+        mfileWriter.WriteLine(s2)
     End Sub
     Public Sub PrintLine(ByVal value As String)
         If Mode = OutputMode.FILE Then
