@@ -155,8 +155,8 @@ Public Class BuildingBlock
     Public Function OnRegionBdy() As Boolean
         'returns TRUE if buuilding block is on the region boundary
         If MainModule.opt.RespectRegions = False Then Return False
-        For Each bb As BuildingBlock In FilteredNeighbours(False)
-            If Me.Region <> bb.Region Then Return True
+        For Each nb As BuildingBlockBoundary In NeighbourBndys
+            If Me.Region <> nb.BuildingBlock.Region Then Return True
         Next
         Return False
 
@@ -252,7 +252,7 @@ Public Class BuildingBlock
     End Sub
 
     Public Sub RemoveContiguity(ByVal BuildingBlockID As Integer)
-        If Not Me.NeighbourExists(BuildingBlockID) Then
+        If Not mNeighbours.ContainsKey(BuildingBlockID) Then
             Throw New Exception("Building Block Error : Trying to remove neighbour that does not exist. BB id is " & Me.ID & ". Neighbour is " & BuildingBlockID)
         End If
         ' Only this side is removed. The other block still lists this one, and the cached

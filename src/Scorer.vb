@@ -150,8 +150,8 @@ Friend Class Scorer
         End If
 
         If MainModule.opt.IACSet Then  'This correctly catches the case of all vars locked
-            'Note that for IAC, a lower value is more like what we want
-            'so the failures are on top
+            'Note that for IAC, a higher value (more homogeneous tracts) is what we want
+            'so the new score is on top
             ChangeRatio = NewScores.IACScore / OldScores.IACScore
             If MainModule.opt.UseLogDomainScores Then ChangeRatio = Log10(ChangeRatio)
             TotChangeRatio += ChangeRatio * MainModule.opt.IACWeight

@@ -20,8 +20,8 @@ Public Class TextBoxTraceListener
         mtxtBox.Invoke(TextChangerDeleg, message)
     End Sub
     Public Overrides Sub WriteLine(ByVal message As String)
-        ' The line break goes before the message, indented by IndentLevel * IndentSize spaces.
-        ' Write adds no indent.
-        mtxtBox.Invoke(TextChangerDeleg, vbCrLf & Space(Me.IndentLevel * Me.IndentSize) & message)
+        ' The message is indented by IndentLevel * IndentSize spaces and ends the line. Write adds
+        ' no indent.
+        mtxtBox.Invoke(TextChangerDeleg, Space(Me.IndentLevel * Me.IndentSize) & message & vbCrLf)
     End Sub
 End Class
