@@ -85,7 +85,7 @@ Public Class BuildingBlock
         Dim bb As BuildingBlock
         ' A block outside any tract has no tract to compare against, so this is rejected before
         ' the search.
-        If Me.Tract Is Nothing Then Dim ex As New Exception("Error in BuildingBlock.GetNeighbouringTracts, no tract in BB ID: " & ID) : Throw ex
+        If Me.Tract Is Nothing Then Throw New Exception("Error in BuildingBlock.GetNeighbouringTracts, no tract in BB ID: " & ID)
         Dim ts As New Tracts
         For Each bb In FilteredNeighbours(True)
             If Not bb.Tract Is Nothing Then

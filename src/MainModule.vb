@@ -213,8 +213,7 @@ Module MainModule
                 Exit Sub
             End If
 
-            Dim tractColl As Tracts = Nothing
-            tractColl = doIteration(BBs)
+            Dim tractColl As Tracts = doIteration(BBs)
             If tractColl IsNot Nothing Then tractColl.saveBBData(True)
 
         Catch ex As Exception
@@ -235,9 +234,7 @@ Module MainModule
     Public Function GetOptions(ByVal xmlfile As String) As ProgramOptions
         Using xmlS As FileStream = New FileStream(xmlfile, FileMode.Open, FileAccess.Read)
             Dim xmlSer As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(ProgramOptions))
-            Dim o As Object
-            o = xmlSer.Deserialize(xmlS)
-            Return CType(o, ProgramOptions)
+            Return CType(xmlSer.Deserialize(xmlS), ProgramOptions)
         End Using
     End Function
 
@@ -797,10 +794,8 @@ L0:
             End If
             Trace.WriteLine("")
             Trace.WriteLine("Run " & CStr(I))
-            Dim tempBestTracts As New Tracts
-
             ' A Nothing result from doIRA skips this run, and no report row is written for it.
-            tempBestTracts = doIRA(AllBBs)
+            Dim tempBestTracts As Tracts = doIRA(AllBBs)
             If tempBestTracts IsNot Nothing Then
                 Trace.Indent()
                 Trace.Flush()
@@ -815,8 +810,7 @@ L0:
 
                 If opt.IACSet Then tempBestTracts.RefreshCachedCategoryCounts()
 
-                Dim newScore As New Scores
-                newScore = Scorer.GetScores(tempBestTracts)
+                Dim newScore As Scores = Scorer.GetScores(tempBestTracts)
                 ' The first run that returns tracts seeds bestScore, so that the swap loop has a
                 ' score to log against; RunBestTracts is only set by a run within threshold.
                 If bestScore Is Nothing Then
@@ -939,7 +933,6 @@ L0:
                     If Scorer.CompareScores(bestScore, newScore, opt.NumberSwapIterations, True) = Scorer.CompareResult.BETTER OrElse RunBestTracts Is Nothing Then
                         If opt.TestSpreadsheetReqd Then AddToCSVRowColl("Optimisation", "Yes")
                         Trace.WriteLine("Improvement")
-                        RunBestTracts = Nothing
                         RunBestTracts = tempBestTracts
                         bestScore.CopyFrom(newScore)
 

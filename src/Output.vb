@@ -25,8 +25,7 @@ Public Class Output
     Private mFileOpen As Boolean
     Public ReadOnly Property FileName() As String
         Get
-            Dim temp As String = mFileName
-            Return temp
+            Return mFileName
         End Get
     End Property
     ''' <summary>
@@ -50,8 +49,7 @@ Public Class Output
     End Function
     Property Mode() As Byte
         Get
-            Dim temp As Byte = mMode
-            Return temp
+            Return mMode
         End Get
         Set(ByVal value As Byte)
             mMode = value
@@ -98,14 +96,12 @@ Class OutputEl
     End Sub
     Public ReadOnly Property Heading() As String
         Get
-            Dim temp As String = mHeading
-            Return temp
+            Return mHeading
         End Get
     End Property
     Public ReadOnly Property value() As Object
         Get
-            Dim temp As Object = mValue
-            Return temp
+            Return mValue
         End Get
     End Property
 End Class

@@ -187,8 +187,7 @@ End Structure
     End Property
     Public Property InputPATFile() As String
         Get
-            Dim temp As String = mInputPATFile
-            Return temp
+            Return mInputPATFile
         End Get
         Set(ByVal value As String)
             mInputPATFile = value
@@ -196,8 +195,7 @@ End Structure
     End Property
     Public Property InputAATFile() As String
         Get
-            Dim temp As String = mInputAATFile
-            Return temp
+            Return mInputAATFile
         End Get
         Set(ByVal value As String)
             mInputAATFile = value
@@ -268,8 +266,7 @@ End Structure
     End Function
     Public Property RespectRegions() As Boolean
         Get
-            Dim temp As Boolean = mRespectRegions
-            Return temp
+            Return mRespectRegions
         End Get
         Set(ByVal value As Boolean)
             mRespectRegions = value
@@ -301,8 +298,7 @@ End Structure
     End Property
     Public Property RegionToUse() As String
         Get
-            Dim temp As String = mRegionToUse
-            Return temp
+            Return mRegionToUse
         End Get
         Set(ByVal value As String)
             mRegionToUse = value
@@ -310,8 +306,7 @@ End Structure
     End Property
     Public Property AllowDonuts() As Boolean
         Get
-            Dim temp As Boolean = mAllowDonuts
-            Return temp
+            Return mAllowDonuts
         End Get
         Set(ByVal value As Boolean)
             mAllowDonuts = value
@@ -319,8 +314,7 @@ End Structure
     End Property
     Public Property RandomSeed() As Integer
         Get
-            Dim temp As Integer = mRandomSeed
-            Return temp
+            Return mRandomSeed
         End Get
         Set(ByVal value As Integer)
             mRandomSeed = value
@@ -328,8 +322,7 @@ End Structure
     End Property
     Public Property SAErrorMargin() As Integer
         Get
-            Dim temp As Integer = mSAErrorMargin
-            Return temp
+            Return mSAErrorMargin
         End Get
         Set(ByVal Value As Integer)
             mSAErrorMargin = Value
@@ -369,8 +362,7 @@ End Structure
     End Property
     Public Property IACWeight() As Double
         Get
-            Dim temp As Double = mIACWeight
-            Return temp
+            Return mIACWeight
         End Get
         Set(ByVal value As Double)
             mIACWeight = value
@@ -378,8 +370,7 @@ End Structure
     End Property
     Public Property P2AWeight() As Double
         Get
-            Dim temp As Double = mP2AWeight
-            Return temp
+            Return mP2AWeight
         End Get
         Set(ByVal value As Double)
             mP2AWeight = value
@@ -387,8 +378,7 @@ End Structure
     End Property
     Public Property IACSet() As Boolean
         Get
-            Dim temp As Boolean = mIACSet
-            Return temp
+            Return mIACSet
         End Get
         Set(ByVal value As Boolean)
             mIACSet = value
@@ -396,8 +386,7 @@ End Structure
     End Property
     Public Property P2ASet() As Boolean
         Get
-            Dim temp As Boolean = mP2ASet
-            Return temp
+            Return mP2ASet
         End Get
         Set(ByVal value As Boolean)
             mP2ASet = value
@@ -405,8 +394,7 @@ End Structure
     End Property
     Public Property TestSpreadsheetReqd() As Boolean
         Get
-            Dim temp As Boolean = mTestSpreadsheetReqd
-            Return temp
+            Return mTestSpreadsheetReqd
         End Get
         Set(ByVal value As Boolean)
             mTestSpreadsheetReqd = value
@@ -414,8 +402,7 @@ End Structure
     End Property
     Public Property IgnoreTractsWithUnbreachedBB() As Boolean
         Get
-            Dim temp As Boolean = mIgnoreResultTractsWOBreachedBB
-            Return temp
+            Return mIgnoreResultTractsWOBreachedBB
         End Get
         Set(ByVal Value As Boolean)
             mIgnoreResultTractsWOBreachedBB = Value
@@ -478,8 +465,7 @@ End Structure
     End Property
     Public ReadOnly Property UseLogDomainScores() As Boolean
         Get
-            Dim temp As Boolean = mLogDomainScores
-            Return temp
+            Return mLogDomainScores
         End Get
     End Property
 

@@ -69,8 +69,7 @@ Public Class Tract
 
     Public Function ListBBIDs() As String
         Dim BBIDList(mBuildingBlocks.Count - 1) As String
-        Dim sortedKeys(mBuildingBlocks.Count - 1) As Integer
-        sortedKeys = mBuildingBlocks.GetKeys()
+        Dim sortedKeys() As Integer = mBuildingBlocks.GetKeys()
         ' Keys are sorted as integers, so 12, 3 and 7 give "3,7,12". A tract with no blocks gives
         ' "".
         Array.Sort(sortedKeys)
@@ -753,13 +752,11 @@ Public Class Tracts
         Get
             Dim total As Double
             Dim T As Tract
-            Dim tot As Double
             total = 0
             For Each T In Me
                 total = total + T.area
             Next T
-            tot = total
-            Return tot
+            Return total
         End Get
     End Property
 
