@@ -27,7 +27,7 @@ Module Utils
             theChar = ","
             Return theChar
         ElseIf System.Text.RegularExpressions.Regex.IsMatch(str, "\t") Then
-            theChar = Chr(9)
+            theChar = ControlChars.Tab
             Return theChar
         ElseIf System.Text.RegularExpressions.Regex.IsMatch(str, " ") Then
             theChar = " "

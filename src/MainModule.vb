@@ -746,7 +746,7 @@ L0:
         If opt.TestSpreadsheetReqd Then
             ' If the iteration report cannot be opened, no run is made.
             If Not ScoreOutput.CheckFileOKandOpen(testSpreadsheetFile, False) Then Return Nothing
-            ScoreOutput.Mode = 1
+            ScoreOutput.Mode = Output.OutputMode.FILE
             ScoreOutput.PrintLine(CSVRowCollNamesAsCSVString)
         End If
 

@@ -5,8 +5,8 @@ Imports System.IO
 ''' </summary>
 Public Class Output
     Public Enum OutputMode As Byte
-        DEBUG = 0I
-        FILE = 1I
+        DEBUG = 0
+        FILE = 1
     End Enum
     ''' <summary>
     ''' The modes that Tracts.saveBBData sets: onlycomments writes as FILE does, and tableOfData,
@@ -21,7 +21,7 @@ Public Class Output
     ''' <summary>
     ''' Starts at DEBUG, so PrintLine writes nothing until Mode is set to FILE.
     ''' </summary>
-    Private mMode As Byte = 0
+    Private mMode As Byte = OutputMode.DEBUG
     Private mFileOpen As Boolean
     Public ReadOnly Property FileName() As String
         Get
