@@ -131,7 +131,7 @@ Public Class BuildingBlock
     ''' True keeps neighbours whose boundary is valid. False keeps only those whose boundary is
     ''' invalid, not all neighbours.
     ''' </summary>
-    Public Function FilteredNeighbours(ByVal ValidBdy As Boolean) As BuildingBlocks '9.2.3.1
+    Public Function FilteredNeighbours(ByVal ValidBdy As Boolean) As BuildingBlocks
         Dim bbs As New BuildingBlocks
         For Each nb As BuildingBlockBoundary In NeighbourBndys
             If nb.InvalidBoundary = Not ValidBdy Then bbs.Add(nb.BuildingBlock)

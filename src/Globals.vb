@@ -87,9 +87,9 @@ Module Utils
 End Module
 Module Utils2
 
-    Public Function Max(ByVal ParamArray vrnVvParamArray() As Object) As Object
+    Public Function Max(ByVal ParamArray values() As Object) As Object
         Dim theList As New ArrayList
-        theList.AddRange(vrnVvParamArray)
+        theList.AddRange(values)
         ' All arguments must be comparable with each other for the sort.
         theList.Sort()
         Return theList(theList.Count - 1)

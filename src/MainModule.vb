@@ -690,7 +690,7 @@ L0:
                 For Each tr As Tract In IRATracts
                     dict.Add(tr.ID, tr.targVarsTotal)
                 Next
-                Dim ordStructDi(IRATracts.count - 1) As Integer
+                Dim orderedTractIDs(IRATracts.count - 1) As Integer
 
                 ' Orders tract IDs by ascending targVarsTotal so the smallest tracts merge first;
                 ' on equal totals the first key found wins.
@@ -703,10 +703,10 @@ L0:
                             tractSum = dict.Item(keyOut)
                         End If
                     Next
-                    ordStructDi(i) = TractIndex
+                    orderedTractIDs(i) = TractIndex
                     dict.Remove(TractIndex)
                 Next
-                For Each aa As Integer In ordStructDi
+                For Each aa As Integer In orderedTractIDs
                     If IRATracts.exists(aa) Then
                         Dim t5 As Tract = IRATracts.GetTractByID(aa)
                         Dim t6 As Tract = t5.neighbourWithMinThreshVars(False)
@@ -721,7 +721,7 @@ L0:
                         End If
                     End If
                 Next
-                Trace.WriteLine("Reduced from " & CStr(ordStructDi.GetLength(0)) & " to " & IRATracts.count & " tracts, ideal is " & targStruct)
+                Trace.WriteLine("Reduced from " & CStr(orderedTractIDs.GetLength(0)) & " to " & IRATracts.count & " tracts, ideal is " & targStruct)
 
             End If
         End If

@@ -64,7 +64,7 @@ End Structure
     Private mRespectRegions As Boolean
     Private mRegionToUse As String
     Private mMinBdyLenSet As Boolean
-    Private mMinBdyLenProp As Double
+    Private mMinBdyLenPerc As Double
     Private mIgnoreBishopsContig As Boolean
     Private mAllowDonuts As Boolean
     Private mIACWeight As Double
@@ -282,10 +282,10 @@ End Structure
     End Property
     Public Property MinBdyLenPerc() As Double
         Get
-            Return mMinBdyLenProp
+            Return mMinBdyLenPerc
         End Get
         Set(ByVal value As Double)
-            mMinBdyLenProp = value
+            mMinBdyLenPerc = value
         End Set
     End Property
     Public Property IgnoreBishopsContig() As Boolean

@@ -259,9 +259,8 @@ Friend Class Scorer
         'This function calculates the IAC for the variable group
 
         'Variable Declarations
-        'GrpOrd is the order of the group as assigned by the user (1 = Smallest group, 2 = second smallest)
-        'This number starts at one and scoes to GrpCount
-        Dim GrpOrd As Integer
+        'GrpBaseIndex is the index of the group's first category, as opt.IACBaseIndex gives it
+        Dim GrpBaseIndex As Integer
         Dim vlen As Double
         Dim vvarn As Double
         Dim rCm, Pk, b2k, rSTCj, Pksum, TractSum, TractSumSqr, EXi, EXi2 As Double
@@ -276,11 +275,11 @@ Friend Class Scorer
         'Setup some objects & vars
         Dim CurrentVarGroup As IACvarGroup = MainModule.opt.IACvarGroups(VarGroupIndex)
         Dim CateoryCount As Integer = CurrentVarGroup.CategoryCount
-        GrpOrd = MainModule.opt(VarGroupIndex)
+        GrpBaseIndex = MainModule.opt(VarGroupIndex)
 
         'Create arrays to store all values
         ReDim TractCumTot(alltracts.count - 1)
-        tractsum = 0
+        TractSum = 0
         TractSumSqr = 0
 
         'Read thru each variable in the group to get the total for each tract
@@ -302,7 +301,7 @@ Friend Class Scorer
         ReDim RkValue(CateoryCount - 1)
         Pksum = 0
         For i As Integer = 0 To CateoryCount - 1
-            RkValue(i) = alltracts(i + GrpOrd) / TractSum
+            RkValue(i) = alltracts(i + GrpBaseIndex) / TractSum
             Pksum += RkValue(i)
         Next i
         ' CStr of a Double on .NET Framework keeps 15 significant digits, so a sum off from 1 only
@@ -331,7 +330,7 @@ Friend Class Scorer
                 rCm = 0   'Zero out intermediate values
                 b2k = 0
 
-                rCm = t.CategoryProportion(i + GrpOrd)
+                rCm = t.CategoryProportion(i + GrpBaseIndex)
                 Pk2resid = Pk2resid + rCm
                 b2k = (rCm - Pk) * (rCm - Pk)
                 ' Each tract's squared gap from the overall proportion is weighted by that tract's

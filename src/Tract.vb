@@ -585,7 +585,7 @@ Public Class Tract
 
     ' Category counts and proportions are cached and updated internally
     ' whenever a building block is added or removed.
-    ' When the opt.IACasVarList changes - the tract should be recalculated.
+    ' When the opt.IACvarGroups changes - the tract should be recalculated.
     Public Sub RefreshCachedCategoryCounts()
         Dim _iIndex As Integer
 
@@ -811,7 +811,7 @@ Public Class Tracts
     End Property
 
     ' ####  Refresh cache of Catagory counts for the tracts
-    ' When the opt.IACasVarList changes - the tracts should be recalculated. 
+    ' When the opt.IACvarGroups changes - the tracts should be recalculated. 
     Public Sub RefreshCachedCategoryCounts()
         For Each t As Tract In Me
             t.RefreshCachedCategoryCounts()
