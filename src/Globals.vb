@@ -84,9 +84,6 @@ Module Utils
         Return CType(col.Item(1), TractBoundary)
     End Function
 
-End Module
-Module Utils2
-
     Public Function Max(ByVal ParamArray values() As Object) As Object
         Dim theList As New ArrayList
         theList.AddRange(values)

@@ -6,7 +6,6 @@ Public Class TextBoxTraceListener
     Sub New(ByRef txtBox As TextBox)
         mtxtBox = txtBox
     End Sub
-    Delegate Sub TextCallback(ByVal newText As String)
     Sub TextAppend(ByVal newText As String)
         ' Once the next append would reach MaxLength, all earlier text is replaced by this notice.
         If mtxtBox.Text.Length + newText.Length >= mtxtBox.MaxLength Then
