@@ -201,11 +201,11 @@ Module MainModule
 
             'Load all the input data
             Dim BBs As BuildingBlocks = GetData()
-            Trace.WriteLine(CStr(BBs.Count) & " building blocks read")
+            Trace.WriteLine(BBs.Count & " building blocks read")
 
             Dim intNconts As Integer
             BBs = GetConts(BBs, intNconts)
-            Trace.WriteLine(CStr(intNconts) & " neighbour relations read")
+            Trace.WriteLine(intNconts & " neighbour relations read")
 
             'OK, and finally run an iteration
             If Not opt.NoGUI AndAlso cancelCloseFlag.WaitOne(0, False) Then
@@ -721,7 +721,7 @@ L0:
                         End If
                     End If
                 Next
-                Trace.WriteLine("Reduced from " & CStr(orderedTractIDs.GetLength(0)) & " to " & IRATracts.count & " tracts, ideal is " & targStruct)
+                Trace.WriteLine("Reduced from " & orderedTractIDs.GetLength(0) & " to " & IRATracts.count & " tracts, ideal is " & targStruct)
 
             End If
         End If
@@ -793,7 +793,7 @@ L0:
                 Return Nothing
             End If
             Trace.WriteLine("")
-            Trace.WriteLine("Run " & CStr(I))
+            Trace.WriteLine("Run " & I)
             ' A Nothing result from doIRA skips this run, and no report row is written for it.
             Dim tempBestTracts As Tracts = doIRA(AllBBs)
             If tempBestTracts IsNot Nothing Then
@@ -822,7 +822,7 @@ L0:
                 If opt.TestSpreadsheetReqd Then AddToCSVRowColl("Iteration no", CStr(I))
 
                 For j As Integer = 1 To opt.NumberSwapIterations
-                    Trace.WriteLine("Swap iteration " & CStr(j))
+                    Trace.WriteLine("Swap iteration " & j)
                     Trace.Indent()
                     Trace.Flush()
                     tempBestTracts.Randomize()

@@ -287,7 +287,7 @@ Friend Class Scorer
         For Each t As Tract In alltracts
             TractCumTot(TractCount) = t.CategoryGroupTotByIndex(VarGroupIndex)
             TractSum += TractCumTot(TractCount)
-            TractSumSqr += Pow(CDbl(TractCumTot(TractCount)), 2)
+            TractSumSqr += Pow(TractCumTot(TractCount), 2)
             TractCount += 1
         Next
         'Now get the probabilty (rk) for each category
@@ -335,7 +335,7 @@ Friend Class Scorer
                 b2k = (rCm - Pk) * (rCm - Pk)
                 ' Each tract's squared gap from the overall proportion is weighted by that tract's
                 ' total, so large tracts count more.
-                Sak2(i) = Sak2(i) + (CDbl(TractCumTot(TractCount)) * b2k)
+                Sak2(i) = Sak2(i) + (TractCumTot(TractCount) * b2k)
             Next i
             TractCount += 1
         Next t

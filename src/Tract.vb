@@ -338,8 +338,8 @@ Public Class Tract
                 If mIACGroupCounts(_ivargroup) = 0 Then
                     mIACComponentProp(_iCount) = 0
                 Else
-                    mIACComponentProp(_iCount) = CDbl(mIACComponentCounts(_iCount)) _
-                        / CDbl(mIACGroupCounts(_ivargroup))
+                    mIACComponentProp(_iCount) = mIACComponentCounts(_iCount) _
+                        / mIACGroupCounts(_ivargroup)
                 End If
             Next _iCount
 
