@@ -20,18 +20,14 @@ Module Utils
     End Function
 
     Public Function GetStringDelimiter(ByVal str As String) As Char
-        Dim theChar As Char
         ' Comma is tested before tab and tab before space, so a line holding both commas and
         ' spaces yields a comma.
         If System.Text.RegularExpressions.Regex.IsMatch(str, ",") Then
-            theChar = ","
-            Return theChar
+            Return ","c
         ElseIf System.Text.RegularExpressions.Regex.IsMatch(str, "\t") Then
-            theChar = ControlChars.Tab
-            Return theChar
+            Return ControlChars.Tab
         ElseIf System.Text.RegularExpressions.Regex.IsMatch(str, " ") Then
-            theChar = " "
-            Return theChar
+            Return " "c
         Else
             ' Char has no null, so this returns Chr(0).
             Return Nothing
@@ -69,11 +65,8 @@ Module Utils
     End Function
 
     Public Function HasElements(ByVal anArray() As Double) As Boolean
-        Dim TestVar As Integer
-
         Try
-            TestVar = UBound(anArray)
-            Return TestVar >= 0
+            Return UBound(anArray) >= 0
         Catch ex As Exception
             Return False
         End Try
